@@ -14,6 +14,7 @@ Public Class XMLCryptoTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         closer.Dispose()
+        File.Delete(dataFile)
     End Sub
 
     Private Shared Function People() As DataSet
