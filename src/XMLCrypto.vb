@@ -2,7 +2,7 @@ Imports System.Security.Cryptography
 Imports System.IO
 Public Class XMLCrypto
     Public Event DataInputError()
-    Private mKey(7) As Byte
+    Private mKey() As Byte
 
     Private mDES As DESCryptoServiceProvider
     Private mIV(7) As Byte
@@ -34,6 +34,7 @@ Public Class XMLCrypto
         'save the data again
         If mKey Is Nothing Then
             MessageBox.Show("No DES key")
+            Return "Error in Data Save"
         Else
 
             SyncLock Me

@@ -53,12 +53,13 @@ Public Class XMLCryptoTests
     <Fact>
     Public Sub ErrorsShowAMessageBoxAndFail()
         Dim writer As New XMLCrypto(), other As New XMLCrypto()
+        Assert.Equal("Error in Data Save", other.WriteData(People(), dataFile))
         writer.SetKey(Nothing, Nothing, True)
         other.SetKey(Nothing, Nothing, True)
         writer.WriteData(People(), dataFile)
         Assert.False(other.ReadData(New DataSet(), dataFile))
         Assert.False(writer.ReadData(New DataSet(), dataFile & ".missing"))
         Assert.Equal("Error in Data Save", writer.WriteData(People(), Path.Combine(dataFile, "x")))
-        Assert.Equal(3, shown)
+        Assert.Equal(4, shown)
     End Sub
 End Class
