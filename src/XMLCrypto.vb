@@ -17,8 +17,8 @@ Public Class XMLCrypto
         If Generate Then
             mDES.GenerateKey()
             mDES.GenerateIV()
-            mKey = mDES.Key()
-            mIV = mDES.IV()
+            mKey = mDES.Key
+            mIV = mDES.IV
         Else
             mDES.Key = Key
             mDES.IV = IV
